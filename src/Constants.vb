@@ -65,7 +65,7 @@ Module Constants
 
         Dim CurrentUser As RegistryKey = Registry.CurrentUser.OpenSubKey("Software", True)
         Dim MyKey As RegistryKey = CurrentUser.CreateSubKey(Constants.APPKEY)
-        MyKey.SetValue(Constants.RUN_TIMES, Constants.TimesRan, RegistryValueKind.String)
+        MyKey.SetValue(Constants.RUN_TIMES, CStr(Constants.TimesRan), RegistryValueKind.String)
         MyKey.SetValue(Constants.LAST_RUN_TIME, System.DateTime.UtcNow)
     End Sub
     Friend Sub GetKeys()
@@ -86,7 +86,7 @@ Module Constants
             Constants.TimesRan = 0
             Dim CurrentUser As RegistryKey = Registry.CurrentUser.OpenSubKey("Software", True)
             Dim MyKey As RegistryKey = CurrentUser.CreateSubKey(Constants.APPKEY)
-            MyKey.SetValue(Constants.RUN_TIMES, 0, RegistryValueKind.String)
+            MyKey.SetValue(Constants.RUN_TIMES, "0", RegistryValueKind.String)
             MyKey.SetValue(Constants.TIMESTAMP_KEY, System.DateTime.UtcNow)
         End If
     End Sub
@@ -116,7 +116,7 @@ Module Constants
         ' Starting one day back gives a difference of 24 hours, which is not over 24. The first
         ' run therefore keeps the fresh zero count without a reset.
         ThisKeyRing.SetValue(Constants.TIMESTAMP_KEY, System.DateTime.UtcNow.AddDays(-1))
-        ThisKeyRing.SetValue(Constants.RUN_TIMES, 0, RegistryValueKind.String)
+        ThisKeyRing.SetValue(Constants.RUN_TIMES, "0", RegistryValueKind.String)
         ThisKeyRing.SetValue(Constants.LAST_RUN_TIME, System.DateTime.UtcNow)
     End Sub
 

@@ -84,7 +84,7 @@ Public Class GCPageGrab
 
     Private Shared Function GetLocation() As String
         ' The executable's folder. Logs, the status file and GPX files are all written there.
-        Return System.Reflection.Assembly.GetExecutingAssembly.Location.Substring(0, System.Reflection.Assembly.GetExecutingAssembly.Location.LastIndexOf("\"))
+        Return System.Reflection.Assembly.GetExecutingAssembly.Location.Substring(0, System.Reflection.Assembly.GetExecutingAssembly.Location.LastIndexOf(Path.DirectorySeparatorChar))
     End Function
 
 End Class
