@@ -38,8 +38,8 @@ Module Constants
     Friend Const MACRO_NAME As String = "\" & APP_NAME & ".gsk"
     Friend Const NO_RESPONSE As String = "NO RESPONSE"
     Friend Const APPEND_LOG As Boolean = True
-    Friend Const GC_LOGIN_URL As String = "https://www.geocaching.com/login/default.aspx?RESET=Y&redir="
-    Friend Const GC_SEEK_CACHE_URL = "https://www.geocaching.com/seek/cache_details.aspx?wp="
+    Friend ReadOnly GC_LOGIN_URL As String = My.Settings.SiteAddress & "/login/default.aspx?RESET=Y&redir="
+    Friend ReadOnly GC_SEEK_CACHE_URL As String = My.Settings.SiteAddress & "/seek/cache_details.aspx?wp="
     Friend Const LOG_IN As Boolean = True
     Friend Const NO_LOG_IN As Boolean = False
     ''' <summary>

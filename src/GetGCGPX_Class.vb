@@ -154,7 +154,7 @@ Module GetGCGPX_Class
     End Function
     Private Function MakeWebRequest(ByVal LogIn As NeedLogIn, ByVal CachePageURL As String) As WebRequest
         If LogIn <> NeedLogIn.No Then
-            MakeWebRequest = WebRequest.Create("https://www.geocaching.com/login/default.aspx?RESET=Y&redir=" + HttpUtility.UrlEncode(CachePageURL))
+            MakeWebRequest = WebRequest.Create(GC_LOGIN_URL + HttpUtility.UrlEncode(CachePageURL))
         Else
             MakeWebRequest = WebRequest.Create(UseHttps(CachePageURL))
         End If

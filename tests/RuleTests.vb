@@ -42,6 +42,15 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub GetViewStateReadsOneFieldOrTheCountedFields()
+        Dim Form As String = "<!DOCTYPE html>" & vbLf & "<html><head><title>A page long enough for the count to lie past 100 characters</title></head><body>" & vbLf
+        Dim Field As Func(Of String, String, String) = Function(Name, Value) "<input type=""hidden"" name=""" & Name & """ id=""" & Name & """ value=""" & Value & """ />" & vbLf
+        Assert.Equal({"__VIEWSTATE=", "a/b+c="}, GetViewState(Form & Field("__VIEWSTATE", "a/b+c=")))
+        Dim Counted As String = Form & Field("__VIEWSTATEFIELDCOUNT", "3") & Field("__VIEWSTATE", "first") & Field("__VIEWSTATE1", "second") & Field("__VIEWSTATE2", "third")
+        Assert.Equal({"__VIEWSTATEFIELDCOUNT=", "3", "&__VIEWSTATE=", "first", "&__VIEWSTATE1=", "second", "&__VIEWSTATE2=", "third", Nothing}, GetViewState(Counted))
+    End Sub
+
+    <Fact>
     Public Sub BatchStartRunAndEndGiveOneWellFormedFile()
         Dim Folder As String = NewFolder()
         Constants.BatchFileName = "batch.gpx"
