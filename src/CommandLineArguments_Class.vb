@@ -46,6 +46,9 @@ Module CommandLineArguments_Class
                         BatchFileName = MyCommandLine(MyCounter + 1)
                         MyCounter += 2
                         VirginCommandLine = False
+                    Case "/retry"
+                        Constants.AutoRetry = True
+                        MyCounter += 1
                     ' Unknown tokens are skipped one at a time, including the program path at
                     ' element 0.
                     Case Else
