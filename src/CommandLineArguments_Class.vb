@@ -7,7 +7,7 @@ Module CommandLineArguments_Class
     ''' </summary>
     Friend Function GetCommandLine(ByRef Username As String, ByRef Password As String, ByRef GCNumber As String, _
                                  ByRef BatchFileName As String, ByRef WhereInGPX As Constants.GPXPlacementOrder, ByRef WriteLog As Boolean) As Boolean
-        Dim Help As Boolean = False
+        Dim Help As Boolean = True
 
         Dim MyCommandLine() As String = Environment.GetCommandLineArgs
         Dim VirginCommandLine As Boolean = True
@@ -20,30 +20,30 @@ Module CommandLineArguments_Class
                 Dim ArgCase As String = LCase(MyCommandLine(MyCounter))
                 Select Case ArgCase
                     Case "/u"
-                        Username = MyCommandLine(MyCounter + 1)
+                        Username = If(MyCounter < LastArgument, MyCommandLine(MyCounter + 1), "")
                         MyCounter += 2
                         If Username = "" Then Help = True Else VirginCommandLine = False
                     Case "/p"
-                        Password = MyCommandLine(MyCounter + 1)
+                        Password = If(MyCounter < LastArgument, MyCommandLine(MyCounter + 1), "")
                         MyCounter += 2
                         If Password = "" Then Help = True Else VirginCommandLine = False
                     Case "/wp"
-                        GCNumber = MyCommandLine(MyCounter + 1)
+                        GCNumber = If(MyCounter < LastArgument, MyCommandLine(MyCounter + 1), "")
                         MyCounter += 2
                         If GCNumber = "" Then Help = True Else VirginCommandLine = False
                     Case "/batchstart"
                         WhereInGPX = Constants.GPXPlacementOrder.FirstCacheInBatch
-                        BatchFileName = MyCommandLine(MyCounter + 1)
+                        BatchFileName = If(MyCounter < LastArgument, MyCommandLine(MyCounter + 1), "")
                         MyCounter += 2
                         VirginCommandLine = False
                     Case "/batchrun"
                         WhereInGPX = Constants.GPXPlacementOrder.IntermediateCacheInBatch
-                        BatchFileName = MyCommandLine(MyCounter + 1)
+                        BatchFileName = If(MyCounter < LastArgument, MyCommandLine(MyCounter + 1), "")
                         MyCounter += 2
                         VirginCommandLine = False
                     Case "/batchend"
                         WhereInGPX = Constants.GPXPlacementOrder.LastCacheInBatch
-                        BatchFileName = MyCommandLine(MyCounter + 1)
+                        BatchFileName = If(MyCounter < LastArgument, MyCommandLine(MyCounter + 1), "")
                         MyCounter += 2
                         VirginCommandLine = False
                     Case "/retry"

@@ -1,9 +1,9 @@
 ' Jobs 1 and 9 of ../shared/JOBS.md, through the exe as a user starts it.
 Public Class UsageAndCapTests
     <Fact>
-    Public Sub NoSwitchesOrAnEmptyValueShowTheUsageBox()
+    Public Sub NoSwitchesOrAnEmptyOrMissingValueShowTheUsageBox()
         Dim Folder As String = NewFolder()
-        For Each Arguments As String In {"", "/u """" /p pw /wp GC1"}
+        For Each Arguments As String In {"", "/u """" /p pw /wp GC1", "/p pw /wp GC1 /u", "/u name /wp GC1", "/x"}
             Using Program As Process = Start(Folder, Arguments)
                 Assert.True(CloseWindow("GetGPX 2.0 Usage Instructions"), "no usage box for: " & Arguments)
                 Assert.True(Program.WaitForExit(30000))
