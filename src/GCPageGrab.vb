@@ -60,6 +60,9 @@ Public Class GCPageGrab
                     If ErrorControlCode = 100 Then Exit For
                     ' There is no wait after the final attempt.
                     If Counter <> RetryLimit Then GoToSleep(10)
+                Else
+                    ' A download that worked is kept, and not fetched again.
+                    Exit For
                 End If
             Next
 

@@ -133,12 +133,13 @@ Public Class DownloadTests
     End Sub
 
     <Fact>
-    Public Sub RetryTriesThreeTimesButNotOnAWrongPassword()
+    Public Sub RetryTriesThreeTimesButStopsOnSuccessOrAWrongPassword()
         Dim Lines() As String = File.ReadAllLines(Path.Combine(Site.Run("/retry /u BasicCacher /p basic-secret /wp GC1001"), "GetGPX20.log"))
         Assert.Equal(3, Lines.Length)
         Assert.EndsWith("Premium Member?", Lines(0))
         Assert.EndsWith("Premium Member? Retry Attempt #1", Lines(1))
         Assert.EndsWith("Premium Member? Retry Attempt #2", Lines(2))
+        Assert.EndsWith(" WP-GC1001: No Errors To Report", LogLine(Site.Run("/retry " & PREMIUM & "/wp GC1001")))
         Dim Folder As String = Site.Run("/u PremiumCacher /p wrong /wp GC1001 /retry")
         Assert.Equal("PASSWORD", ReadErr(Folder))
         Assert.Contains("Bad Username or Password", LogLine(Folder))
