@@ -53,15 +53,15 @@ Module FileIO_Class
     End Sub
 
     ''' <summary>
-    ''' Opens the batch root element. Its "&lt;GPX" must match the case of the closing tag in
-    ''' Footers, because XML names are case-sensitive.
+    ''' Opens the batch root element. Its "&lt;gpx" is the lower-case name that the GPX schema
+    ''' requires, and must match the case of the closing tag in Footers.
     ''' </summary>
     Private Function Headers() As String
         Dim Temp As String
         Dim LineDelimeter As String = """"
         Temp = "<?xml version=" & LineDelimeter & "1.0" & LineDelimeter & " encoding=" & LineDelimeter & "utf-8" & LineDelimeter & "?>" & vbCrLf
 
-        Temp &= "<GPX xmlns:xsi="
+        Temp &= "<gpx xmlns:xsi="
         Temp &= LineDelimeter & "http://www.w3.org/2001/XMLSchema-instance"
         Temp &= LineDelimeter & " xmlns:xsd="
         Temp &= LineDelimeter & "http://www.w3.org/2001/XMLSchema"
@@ -79,7 +79,7 @@ Module FileIO_Class
     End Function
 
     Private Function Footers() As String
-        Dim Temp As String = "</GPX>" & vbCrLf
+        Dim Temp As String = "</gpx>" & vbCrLf
         Footers = Temp
     End Function
     Friend Sub LogThis(ByVal MyLocation As String, ByVal WayPoint As String, Optional ByVal AttemptNumber As Integer = 0)

@@ -15,7 +15,7 @@ Module HelpMe_Class
         vbTab & "When using the " & Chr(34) & "batch(type)" & Chr(34) & " switch, the header and footer information will" & vbCrLf & _
         vbTab & "be wrote for you, if you use the " & Chr(34) & "Start" & Chr(34) & " and " & Chr(34) & "End" & Chr(34) & " batch command otherwise " & vbCrLf & _
         vbTab & "You will need to supply the header and footer information manually." & vbCrLf & _
-        vbTab & "This includes the <XML> and <GPX> headers, and the </GPX> footer." & vbCrLf & vbCrLf & _
+        vbTab & "This includes the <XML> and <gpx> headers, and the </gpx> footer." & vbCrLf & vbCrLf & _
         vbTab & "Verbose mode writes a logfile of all errors, this mode IS ALWAYS ON!" & vbCrLf & _
         vbTab & "The file name is GetGPX20.Log"
         MsgBox(Help, , "GetGPX 2.0 Usage Instructions")

@@ -111,7 +111,7 @@ Public Class DownloadTests
             Assert.Equal("OK", ReadErr(Folder))
         Next
         Dim Root As XElement = XDocument.Load(Path.Combine(Folder, "batch.gpx")).Root
-        Assert.Equal("GPX", Root.Name.LocalName)
+        Assert.Equal("gpx", Root.Name.LocalName)
         Assert.Equal({"GC1001", "GC1002", "GC1003"}, Root.Elements().Where(Function(Child) Child.Name.LocalName = "wpt").Select(Function(Wpt) Wpt.Elements().First(Function(Child) Child.Name.LocalName = "name").Value))
     End Sub
 
@@ -129,7 +129,7 @@ Public Class DownloadTests
         Assert.Equal("ERROR", ReadErr(Folder))
         Assert.EndsWith(" WP-GC1001: The GPX Download Button Was Not Found! Are You A Premium Member?", LogLine(Folder))
         Dim Header As String = File.ReadAllText(Path.Combine(Folder, "batch.gpx"))
-        Assert.Matches("^<\?xml [^\n]*\r?\n<GPX [^>]*>\s*$", Header)
+        Assert.Matches("^<\?xml [^\n]*\r?\n<gpx [^>]*>\s*$", Header)
     End Sub
 
     <Fact>

@@ -58,7 +58,7 @@ Public Class RuleTests
         WriteGPX(Gpx("GC2"), "GC2", Folder, Constants.GPXPlacementOrder.IntermediateCacheInBatch)
         WriteGPX(Gpx("GC3"), "GC3", Folder, Constants.GPXPlacementOrder.LastCacheInBatch)
         Dim Batch As XDocument = XDocument.Load(Path.Combine(Folder, "batch.gpx"))
-        Assert.Equal("GPX", Batch.Root.Name.LocalName)
+        Assert.Equal("gpx", Batch.Root.Name.LocalName)
         Dim Names = Batch.Root.Elements().Select(Function(Wpt) Wpt.Value)
         Assert.Equal({"GC1", "GC2", "GC3"}, Names)
     End Sub
@@ -74,7 +74,7 @@ Public Class RuleTests
         PreserveGPX(Folder, Constants.GPXPlacementOrder.IntermediateCacheInBatch)
         Assert.Equal(Header, File.ReadAllText(Batch))
         PreserveGPX(Folder, Constants.GPXPlacementOrder.LastCacheInBatch)
-        Assert.Equal("GPX", XDocument.Load(Batch).Root.Name.LocalName)
+        Assert.Equal("gpx", XDocument.Load(Batch).Root.Name.LocalName)
     End Sub
 
     <Fact>

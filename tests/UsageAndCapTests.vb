@@ -29,7 +29,7 @@ Public Class UsageAndCapTests
             Assert.True(Program.WaitForExit(30000))
         End Using
         Assert.Equal("MAXUSES", ReadErr(Folder))
-        Assert.EndsWith("</GPX>", File.ReadAllText(Path.Combine(Folder, "batch.gpx")).Trim())
+        Assert.EndsWith("</gpx>", File.ReadAllText(Path.Combine(Folder, "batch.gpx")).Trim())
         Assert.False(File.Exists(Path.Combine(Folder, "GetGPX20.log")))
     End Sub
 End Class
