@@ -67,6 +67,8 @@ Module Constants
         Dim MyKey As RegistryKey = CurrentUser.CreateSubKey(Constants.APPKEY)
         MyKey.SetValue(Constants.RUN_TIMES, CStr(Constants.TimesRan), RegistryValueKind.String)
         MyKey.SetValue(Constants.LAST_RUN_TIME, System.DateTime.UtcNow)
+        MyKey.Close()
+        CurrentUser.Close()
     End Sub
     Friend Sub GetKeys()
 
@@ -88,6 +90,8 @@ Module Constants
             Dim MyKey As RegistryKey = CurrentUser.CreateSubKey(Constants.APPKEY)
             MyKey.SetValue(Constants.RUN_TIMES, "0", RegistryValueKind.String)
             MyKey.SetValue(Constants.TIMESTAMP_KEY, System.DateTime.UtcNow)
+            MyKey.Close()
+            CurrentUser.Close()
         End If
     End Sub
     ''' <summary>
@@ -104,6 +108,8 @@ Module Constants
             ThisKeyRing.Close()
         ElseIf MyKeyRing.GetValue(Constants.TIMESTAMP_KEY, Nothing) Is Nothing Then
             CreateValues(MyKeyRing)
+            MyKeyRing.Close()
+        Else
             MyKeyRing.Close()
         End If
     End Sub

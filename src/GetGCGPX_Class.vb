@@ -141,12 +141,15 @@ Module GetGCGPX_Class
 
     Private Function GetServersResponse(ByRef PageRequester As HttpWebRequest) As String
         Dim PageResponse As HttpWebResponse = DirectCast(PageRequester.GetResponse(), HttpWebResponse)
-        Dim Stream As Stream = PageResponse.GetResponseStream()
-        Dim Reader As New StreamReader(Stream)
-        GetServersResponse = Reader.ReadToEnd()
-        Reader.Close()
-        Stream.Close()
-        PageResponse.Close()
+        Try
+            Dim Stream As Stream = PageResponse.GetResponseStream()
+            Dim Reader As New StreamReader(Stream)
+            GetServersResponse = Reader.ReadToEnd()
+            Reader.Close()
+            Stream.Close()
+        Finally
+            PageResponse.Close()
+        End Try
     End Function
 
     Private Function MakeHTTPRequest(ByVal LogIn As NeedLogIn, ByVal CachePageURL As String) As HttpWebRequest
