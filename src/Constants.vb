@@ -5,10 +5,6 @@ Module Constants
 
     Friend Enum ErrorCodes
         DisplayHelpFile = 0
-        ''' <summary>
-        ''' WriteErrorLevel tests 42, 100 and 609 as literals, so renumbering these codes changes
-        ''' the status file.
-        ''' </summary>
         NoError = 42
         BadUsernameOrPassword = 100
         NoInternetFound = 200

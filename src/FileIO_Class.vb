@@ -93,16 +93,15 @@ Module FileIO_Class
         MyStreamWriter.Close()
     End Sub
     Friend Sub WriteErrorLevel(ByVal MyLocation As String)
-        ' Overwritten on every run with a single word for calling scripts. The literals mirror
-        ' NoError, BadUsernameOrPassword and MaxUses.
+        ' Overwritten on every run with a single word for calling scripts.
         Dim MyStreamWriter As StreamWriter = New StreamWriter(MyLocation & "\GetGPX20.err", False)
         Dim ReturnCode As String
         Select Case ErrorControlCode
-            Case 42
+            Case Constants.ErrorCodes.NoError
                 ReturnCode = "OK"
-            Case 100
+            Case Constants.ErrorCodes.BadUsernameOrPassword
                 ReturnCode = "PASSWORD"
-            Case 609
+            Case Constants.ErrorCodes.MaxUses
                 ReturnCode = "MAXUSES"
             Case Else
                 ReturnCode = "ERROR"

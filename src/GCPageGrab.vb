@@ -57,7 +57,7 @@ Public Class GCPageGrab
 
                 If Response = ERROR_CODE Then
                     ' Bad credentials would fail the same way again, so retrying stops.
-                    If ErrorControlCode = 100 Then Exit For
+                    If ErrorControlCode = Constants.ErrorCodes.BadUsernameOrPassword Then Exit For
                     ' There is no wait after the final attempt.
                     If Counter <> RetryLimit Then GoToSleep(10)
                 Else
