@@ -48,7 +48,7 @@ Module Constants
     Friend AutoRetryMax As Integer = 3
     Friend BatchFileName As String = ""
 
-    Private Const MY_KEY_PATH As String = "Software\\TALTELIX"
+    Private Const MY_KEY_PATH As String = "Software\TALTELIX"
     Private Const APPKEY As String = "TALTELIX"
     Private Const TIMESTAMP_KEY As String = "UpTime"
     Private Const RUN_TIMES As String = "RunTime"

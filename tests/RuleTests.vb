@@ -9,18 +9,14 @@ Public Class RuleTests
     End Function
 
     ''' <summary>
-    ''' Sets a value of the program's registry key and writes it out. The program opens the key as
-    ''' "Software\\TALTELIX" and as "Software\TALTELIX", and Mono keeps a copy for each spelling in
-    ''' this process, so both are set. Returns the old value.
+    ''' Sets a value of the program's registry key and writes it out. Returns the old value.
     ''' </summary>
     Private Shared Function SetKey(Name As String, Value As Object) As Object
-        SetKey = Registry.CurrentUser.OpenSubKey("Software\TALTELIX").GetValue(Name)
-        For Each KeyPath As String In {"Software\\TALTELIX", "Software\TALTELIX"}
-            Dim Key As RegistryKey = Registry.CurrentUser.OpenSubKey(KeyPath, True)
-            Key.SetValue(Name, Value)
-            Key.Flush()
-            Key.Close()
-        Next
+        Dim Key As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\TALTELIX", True)
+        SetKey = Key.GetValue(Name)
+        Key.SetValue(Name, Value)
+        Key.Flush()
+        Key.Close()
     End Function
 
     <Fact>
