@@ -53,7 +53,7 @@ Module Constants
     Private Const TIMESTAMP_KEY As String = "UpTime"
     Private Const RUN_TIMES As String = "RunTime"
     Private Const LAST_RUN_TIME As String = "DownTime"
-    Private HKLC As RegistryKey = Registry.CurrentUser
+    Private HKCU As RegistryKey = Registry.CurrentUser
     Private KeyRing As Microsoft.Win32.RegistryKey
     Friend Sub SetKeys()
         ' The count is stored as a string value and read back with CInt.

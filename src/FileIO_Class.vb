@@ -58,22 +58,22 @@ Module FileIO_Class
     ''' </summary>
     Private Function Headers() As String
         Dim Temp As String
-        Dim LineDelimeter As String = """"
-        Temp = "<?xml version=" & LineDelimeter & "1.0" & LineDelimeter & " encoding=" & LineDelimeter & "utf-8" & LineDelimeter & "?>" & vbCrLf
+        Dim Quote As String = """"
+        Temp = "<?xml version=" & Quote & "1.0" & Quote & " encoding=" & Quote & "utf-8" & Quote & "?>" & vbCrLf
 
         Temp &= "<gpx xmlns:xsi="
-        Temp &= LineDelimeter & "http://www.w3.org/2001/XMLSchema-instance"
-        Temp &= LineDelimeter & " xmlns:xsd="
-        Temp &= LineDelimeter & "http://www.w3.org/2001/XMLSchema"
-        Temp &= LineDelimeter & " version=" & LineDelimeter & "1.0" & LineDelimeter
-        Temp &= " creator=" & LineDelimeter & "Groundspeak, Inc. All Rights Reserved. http://www.groundspeak.com" & LineDelimeter
-        Temp &= " xsi:schemaLocation=" & LineDelimeter
+        Temp &= Quote & "http://www.w3.org/2001/XMLSchema-instance"
+        Temp &= Quote & " xmlns:xsd="
+        Temp &= Quote & "http://www.w3.org/2001/XMLSchema"
+        Temp &= Quote & " version=" & Quote & "1.0" & Quote
+        Temp &= " creator=" & Quote & "Groundspeak, Inc. All Rights Reserved. http://www.groundspeak.com" & Quote
+        Temp &= " xsi:schemaLocation=" & Quote
         Temp &= "http://www.topografix.com/GPX/1/0 "
         Temp &= "http://www.topografix.com/GPX/1/0/GPX.xsd "
         Temp &= "http://www.groundspeak.com/cache/1/0 "
-        Temp &= "http://www.groundspeak.com/cache/1/0/cache.xsd" & LineDelimeter
-        Temp &= " xmlns=" & LineDelimeter & "http://www.topografix.com/GPX/1/0"
-        Temp &= LineDelimeter & ">" & vbCrLf
+        Temp &= "http://www.groundspeak.com/cache/1/0/cache.xsd" & Quote
+        Temp &= " xmlns=" & Quote & "http://www.topografix.com/GPX/1/0"
+        Temp &= Quote & ">" & vbCrLf
 
         Headers = Temp
     End Function

@@ -14,7 +14,7 @@ Public Class GCPageGrab
         ' step records an error.
         Dim NothingImportant As String = ErrorToString(Constants.ErrorCodes.NoError)
 
-        Dim GPXLoader As String = GetLocation()
+        Dim MyLocation As String = GetLocation()
 
         ' Fills Constants.BatchFileName directly, which the file writers read.
         Dim NeedHelp As Boolean = GetCommandLine(Username, Password, GCNumber, Constants.BatchFileName, WhereInGPX, WriteLog)
@@ -38,12 +38,12 @@ Public Class GCPageGrab
                 NothingImportant = ErrorToString(Constants.ErrorCodes.MaxUses)
                 Select Case WhereInGPX
                     Case Constants.GPXPlacementOrder.IntermediateCacheInBatch
-                        PreserveGPX(GPXLoader, Constants.GPXPlacementOrder.LastCacheInBatch)
+                        PreserveGPX(MyLocation, Constants.GPXPlacementOrder.LastCacheInBatch)
                     Case Constants.GPXPlacementOrder.LastCacheInBatch
-                        PreserveGPX(GPXLoader, Constants.GPXPlacementOrder.LastCacheInBatch)
+                        PreserveGPX(MyLocation, Constants.GPXPlacementOrder.LastCacheInBatch)
                 End Select
 
-                WriteErrorLevel(GPXLoader)
+                WriteErrorLevel(MyLocation)
                 Exit Sub
             End If
 
@@ -53,7 +53,7 @@ Public Class GCPageGrab
                 Response = GetGCGPX(Username, Password, RequestLocation)
 
                 ' Every attempt is logged. Counter - 1 makes the first attempt 0.
-                LogThis(GPXLoader, GCNumber, Counter - 1)
+                LogThis(MyLocation, GCNumber, Counter - 1)
 
                 If Response = ERROR_CODE Then
                     ' Bad credentials would fail the same way again, so retrying stops.
@@ -69,16 +69,16 @@ Public Class GCPageGrab
             ' The run is counted whether or not the download worked. Only the limit exit skips
             ' this.
             SetKeys()
-            WriteErrorLevel(GPXLoader)
+            WriteErrorLevel(MyLocation)
             If Response = ERROR_CODE Then
 
                 'WE ERRORED OUT, Insure the final GPX is closed up properly
-                PreserveGPX(GPXLoader, WhereInGPX)
+                PreserveGPX(MyLocation, WhereInGPX)
 
             Else
 
                 'if all went has planned, then write out my GPX file
-                WriteGPX(Response, GCNumber, GPXLoader, WhereInGPX)
+                WriteGPX(Response, GCNumber, MyLocation, WhereInGPX)
 
             End If
 

@@ -29,10 +29,10 @@ Module SlowDown
                 Return False
         End Select
 
-        Dim rightNow As Integer = CInt(DateDiff(DateInterval.Second, LastRunTime, Date.UtcNow))
-        Do Until rightNow >= Howlong
+        Dim SecondsSinceLastRun As Integer = CInt(DateDiff(DateInterval.Second, LastRunTime, Date.UtcNow))
+        Do Until SecondsSinceLastRun >= Howlong
             Call GoToSleep()
-            rightNow = CInt(DateDiff(DateInterval.Second, LastRunTime, Date.UtcNow))
+            SecondsSinceLastRun = CInt(DateDiff(DateInterval.Second, LastRunTime, Date.UtcNow))
         Loop
         Return True
     End Function
