@@ -23,7 +23,6 @@ Module FileIO_Class
             ' Upper-casing makes the tag match case-insensitive.
             Dim StartOfGPX As Integer = Response.IndexOf(">", Response.ToUpper.IndexOf("<GPX") + 2)
             Dim EndOfGPX As Integer = Response.ToUpper.IndexOf("</GPX>", StartOfGPX + 1) - 1
-            Dim EndOfGpa As Integer = Response.Length - 1
             Dim StrippedGPX As String = Trim(Response.Substring(StartOfGPX + 1, EndOfGPX - StartOfGPX))
             Select Case WhereInGPX
                 Case Constants.GPXPlacementOrder.FirstCacheInBatch

@@ -12,7 +12,7 @@ Public Class GCPageGrab
 
         ' Starts the recorded state at NoError so the log and status file read OK unless a later
         ' step records an error.
-        Dim NothingImportant As String = ErrorToString(Constants.ErrorCodes.NoError)
+        ErrorToString(Constants.ErrorCodes.NoError)
 
         Dim MyLocation As String = GetLocation()
 
@@ -20,7 +20,7 @@ Public Class GCPageGrab
         Dim NeedHelp As Boolean = GetCommandLine(Username, Password, GCNumber, Constants.BatchFileName, WhereInGPX, WriteLog)
 
         If NeedHelp = True Then
-            NothingImportant = ErrorToString(Constants.ErrorCodes.DisplayHelpFile)
+            ErrorToString(Constants.ErrorCodes.DisplayHelpFile)
 
         Else
             Dim Response As String
@@ -35,7 +35,7 @@ Public Class GCPageGrab
             ' At the limit nothing is fetched. An intermediate or last batch run still writes the
             ' closing tag so the batch file stays valid. A first run writes nothing.
             If HammeringServerAvoidance() = NO_LOG_IN Then
-                NothingImportant = ErrorToString(Constants.ErrorCodes.MaxUses)
+                ErrorToString(Constants.ErrorCodes.MaxUses)
                 Select Case WhereInGPX
                     Case Constants.GPXPlacementOrder.IntermediateCacheInBatch
                         PreserveGPX(MyLocation, Constants.GPXPlacementOrder.LastCacheInBatch)

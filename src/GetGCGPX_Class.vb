@@ -89,18 +89,15 @@ Module GetGCGPX_Class
         GetGCGPX = Response
     End Function
     Private Sub RefreshPage(ByRef PageRequest As HttpWebRequest, ByVal WhatToRefresh As TypeToBuild, ByVal VSVD As ViewstateAndValidateion, ByVal GCInfo As GCInformation)
-        Dim PostMe As New StringBuilder
         Dim Buffer As StringBuilder
-        Dim PostData(), PostAlso() As Byte
+        Dim PostData() As Byte
         Buffer = New StringBuilder
         BuildBuffer(Buffer, WhatToRefresh, VSVD, GCInfo)
-        PostData = System.Text.Encoding.ASCII.GetBytes(PostMe.ToString)
-        PostAlso = System.Text.Encoding.ASCII.GetBytes(Buffer.ToString)
+        PostData = System.Text.Encoding.ASCII.GetBytes(Buffer.ToString)
 
-        PageRequest.ContentLength = PostData.Length + PostAlso.Length
+        PageRequest.ContentLength = PostData.Length
         Dim PostStream As Stream = PageRequest.GetRequestStream
         PostStream.Write(PostData, 0, PostData.Length)
-        PostStream.Write(PostAlso, 0, PostAlso.Length)
         PostStream.Flush()
         PostStream.Close()
     End Sub
