@@ -34,7 +34,7 @@ Public Class GCPageGrab
 
             ' At the limit nothing is fetched. An intermediate or last batch run still writes the
             ' closing tag so the batch file stays valid. A first run writes nothing.
-            If HammeringServerAvoidance() = NO_LOG_IN Then
+            If HammeringServerAvoidance() = False Then
                 ErrorToString(Constants.ErrorCodes.MaxUses)
                 Select Case WhereInGPX
                     Case Constants.GPXPlacementOrder.IntermediateCacheInBatch

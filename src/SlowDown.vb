@@ -1,8 +1,7 @@
 Module SlowDown
     Function HammeringServerAvoidance() As Boolean
         Dim Howlong As Integer
-        'to determine WAIT_TIME we call TimesRan Function
-        'TimesRan function returns a number of different values depending
+        'Howlong, the wait in seconds, is chosen from TimesRan, which depends
         'on how many GPX files we have already downloaded.
         'The main point of this function is to stop the server
         'from kicking us out due to hammering.
